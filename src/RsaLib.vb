@@ -66,29 +66,29 @@ Public Class RsaLib
         Dim RSA As New RSACryptoServiceProvider()
         Dim OneTimeKeyBa As Byte()
         Dim CypherKeyBa As Byte()
-        Dim t As String
+        Dim OneTimeKeyStr As String
 
-        t = Guid.NewGuid().ToString()
-        OneTimeKeyBa = Encoding.Unicode.GetBytes(t)
+        OneTimeKeyStr = Guid.NewGuid().ToString()
+        OneTimeKeyBa = Encoding.Unicode.GetBytes(OneTimeKeyStr)
 
         RSA.FromXmlString(RecipientPubKeyXmlStr)
         CypherKeyBa = RSA.Encrypt(OneTimeKeyBa, False)
         m_OneTimeKey = Convert.ToBase64String(CypherKeyBa)
 
-        Return _symm.Encrypting(ClearText, t)
+        Return _symm.Encrypting(ClearText, OneTimeKeyStr)
     End Function
     Function Decrypt(CypherText As String, OneTimeKey As [String]) As [String]
         Dim _symm As New SymmCrypto(SymmCrypto.SymmProvEnum.DES)
         Dim OneTimeKeyBa As Byte()
         Dim CypherKeyBa As Byte()
-        Dim t As String
+        Dim OneTimeKeyStr As String
 
         CypherKeyBa = Convert.FromBase64String(OneTimeKey)
 
         OneTimeKeyBa = _RSA.Decrypt(CypherKeyBa, False)
-        t = Encoding.Unicode.GetString(OneTimeKeyBa)
+        OneTimeKeyStr = Encoding.Unicode.GetString(OneTimeKeyBa)
 
-        Return _symm.Decrypting(CypherText, t)
+        Return _symm.Decrypting(CypherText, OneTimeKeyStr)
     End Function
     Function Sign(Text As String) As [String]
         Dim ba As Byte() = Encoding.Unicode.GetBytes(Text)
