@@ -164,11 +164,9 @@ Class SymmCrypto
         hash = md5.ComputeHash(keyBa)
         ' if key size return is larger than 0 means do the validation
         If _CryptoService.LegalKeySizes.Length > 0 Then
-            Dim lessSize As Integer = 0
             Dim moreSize As Integer = _CryptoService.LegalKeySizes(0).MinSize
 
             While (hash.Length * 8) > moreSize
-                lessSize = moreSize
                 moreSize += _CryptoService.LegalKeySizes(0).SkipSize
                 If moreSize >= _CryptoService.LegalKeySizes(0).MaxSize Then
                     Exit While
@@ -197,10 +195,9 @@ Class SymmCrypto
         hash = md5.ComputeHash(ivBa)
 
         If _CryptoService.LegalBlockSizes.Length > 0 Then
-            Dim lessSize As Integer = 0, moreSize As Integer = _CryptoService.LegalBlockSizes(0).MinSize
+            Dim moreSize As Integer = _CryptoService.LegalBlockSizes(0).MinSize
 
             While (hash.Length * 8) > moreSize
-                lessSize = moreSize
                 moreSize += _CryptoService.LegalBlockSizes(0).SkipSize
                 If moreSize >= _CryptoService.LegalBlockSizes(0).MaxSize Then
                     Exit While
