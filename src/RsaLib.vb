@@ -248,8 +248,7 @@ Class SymmCrypto
             Dim LegalKey As Byte() = GetLegalKey(Key)
             Dim LegalIV As Byte() = GetLegalIV(Key)
 
-            Dim inputByteArray As Byte() = New Byte(stringToDecrypt.Length) {}
-            inputByteArray = Convert.FromBase64String(stringToDecrypt)
+            Dim inputByteArray As Byte() = Convert.FromBase64String(stringToDecrypt)
 
             ' create mem stream
             Dim MemStream As New MemoryStream
